@@ -1156,8 +1156,9 @@ ErrProc:
                 blsAllDayEvent = True
             Else
                 ' Non-dominant entries count as all-day when the end time is 23:59:00 with no
-                ' start time, or when the start time is 00:00:00.
-                blsAllDayEvent = (strEndTime = VALUE_R3_TIME_DAYEND And Len(strStartTime) < 1) Or (strStartTime = VALUE_R3_TIME_DAYSTART)
+                ' start time, or when the start time is 00:00:00. ApptDateValue gives the times as
+                ' "HH:mm:ss", so the colons go before they are compared with the R/3 forms.
+                blsAllDayEvent = (Replace(strEndTime, ":", "") = VALUE_R3_TIME_DAYEND And Len(strStartTime) < 1) Or (Replace(strStartTime, ":", "") = VALUE_R3_TIME_DAYSTART)
             End If
 
             .UserProperties = New UserProperties

@@ -82,10 +82,7 @@ Namespace SAPFunctionsOCX
         Public ReadOnly Name As String
         Public ReadOnly Exports As Parameters
         Public ReadOnly [Imports] As Parameters
-        ''' <summary>
-        ''' The tables by name, or by position from 1.
-        ''' </summary>
-        Public ReadOnly Tables As New Specialized.OrderedDictionary
+        Public ReadOnly Tables As New Tables
         ''' <summary>
         ''' The exception that R/3 raised in the last call, or "".
         ''' </summary>
@@ -244,6 +241,35 @@ Namespace SAPFunctionsOCX
                 If Target.mTypes.ContainsKey(strField) Then Target(strField) = mValues(strField)
             Next
         End Sub
+    End Class
+
+    ''' <summary>
+    ''' The tables of a function, by name or by position from 1.
+    ''' </summary>
+    Public Class Tables
+        Private ReadOnly mTables As New Specialized.OrderedDictionary
+
+        Friend Sub Add(ByVal Name As String, ByVal Table As Table)
+            mTables.Add(Name, Table)
+        End Sub
+
+        Default Public ReadOnly Property Item(ByVal Name As String) As Table
+            Get
+                Return mTables(Name)
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As Table
+            Get
+                Return mTables(Index - 1)
+            End Get
+        End Property
+
+        Public ReadOnly Property Count() As Integer
+            Get
+                Return mTables.Count
+            End Get
+        End Property
     End Class
 
     Public Class Table
