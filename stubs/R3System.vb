@@ -56,7 +56,7 @@ Namespace SAPFunctionsOCX
         ''' Field layouts: "FIELD:TYPE", blank-separated; see RfcStructure for the types.
         ''' </summary>
         Private Shared ReadOnly Layouts As New Dictionary(Of String, String) From {
-            {"RFCSI", "RFCSYSID:C8 RFCHOST2:C32 RFCTZONE:I RFCDAYST:C1"},
+            {"RFCSI", "RFCTZONE:I RFCDAYST:C1"},
             {"CAPABILITY", "CAPABILITY:C30"},
             {"MESSAGE", "MSG_ID:C20 MSG_TYPE:C1 MSG_NUMBER:N3 MSG_VAR1:C50 MSG_VAR2:C50 MSG_VAR3:C50 MSG_VAR4:C50 FIELDNAME:C30 TABLEINDEX:I"},
             {"TYPE", "APPT_TYPE:C12 TXT_LONG:C40"},
@@ -164,8 +164,6 @@ Namespace SAPFunctionsOCX
                 Select Case Fn.Name
                     Case "RFC_SYSTEM_INFO"
                         Dim objInfo As RfcStructure = Fn.Imports("RFCSI_EXPORT")
-                        objInfo("RFCSYSID") = SYSTEM_ID
-                        objInfo("RFCHOST2") = Environment.MachineName
                         objInfo("RFCTZONE") = TimeZoneInfo.Local.BaseUtcOffset.TotalSeconds
                         objInfo("RFCDAYST") = If(TimeZoneInfo.Local.IsDaylightSavingTime(Now), "X", "")
                     Case "SC_INTERFACE_VERSION_GET"
