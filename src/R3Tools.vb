@@ -429,13 +429,14 @@ ProcError:
                 objRFCSI = objSystemInfo.Imports(FUNCTION_GET_RFCSI)
                 mstrR3DaylightSaving = ApptValue(objRFCSI, RFCSI_RFCDAYST)
                 mlngR3TimeZoneOffset = ApptValue(objRFCSI, RFCSI_RFCTZONE)
+                GetSystemInfo = True
             Else
                 utils.Log("Function call failed", CLASS_NAME, "GetSystemInfo")
                 GetSystemInfo = False
             End If
             objSystemInfo = Nothing
         End If
-        Return True
+        Exit Function
 ProcError:
         GetSystemInfo = False
         'unspecified or unknown error
@@ -1410,7 +1411,7 @@ ErrProc:
     ''' Builds one read-only, all-day, busy CItem per row of HOLIDAY_GET, using the owner's holiday
     ''' and factory calendars. If SCHEDULE_OWNER_ATTRIBUTES_GET fails, both calendar names are sent
     ''' empty. ApptCollection is replaced only when HOLIDAY_GET succeeds; otherwise it keeps what
-    ''' the caller passed.
+    ''' the caller passed. A trapped error returns its number.
     ''' </summary>
     Friend Function allHolidays(ByRef Start As Date, ByRef Finish As Date, _
                                 ByRef ApptCollection As CItems, ByRef ResultText As String) As Integer
@@ -1579,6 +1580,7 @@ ErrProc:
 
         Exit Function
 ProcError:
+        allHolidays = Err.Number
         ErrorHandler.sapError(CLASS_NAME, "allHolidays", Nothing, Nothing, False, Nothing, False)
 
     End Function
@@ -2161,9 +2163,10 @@ ErrProc:
 
                 utils.Log("read only item, no update", CLASS_NAME, "updateAppointment")
                 objCItem = readAppointment(CItem.UID, strResult)
+                ' An entry that cannot be read back is refused too, and the item stays as it is.
                 If UserProperty(CItem, "AppointmentType") = "CONTACT" _
-                    Or CBool(UserProperty(objCItem, "ReadOnly")) Then
-                    objCItem.copy(CItem)
+                    Or objCItem Is Nothing OrElse CBool(UserProperty(objCItem, "ReadOnly")) Then
+                    If Not objCItem Is Nothing Then objCItem.copy(CItem)
                     'get right error message
                     updateAppointment = -2147219990
                     ResultText = ErrorHandler.sapText(-2147219911)

@@ -107,12 +107,13 @@ Public Class CalendarTests
         Dim objMeeting As CItem = NewItem("Planning", #5/6/2030 2:00:00 PM#, #5/6/2030 3:00:00 PM#)
         objMeeting.Attendees.Add("JONES").CUType = "CAL100USER"
         objMeeting.Description = "Agenda"
+        Dim objCopy As CItem
         Using objConnector As CalCR3.Connector = LogOn(SMITH)
             Assert.Equal(0, Write(objConnector, objMeeting)(1).ResultNumber)
         End Using
 
         Using objConnector As CalCR3.Connector = LogOn(JONES)
-            Dim objCopy As CItem = Assert.Single(Read(objConnector, #5/1/2030#, #5/31/2030#).Cast(Of CItem))
+            objCopy = Assert.Single(Read(objConnector, #5/1/2030#, #5/31/2030#).Cast(Of CItem))
             Assert.Equal({"Planning", "Agenda", "SMITH", "True"},
                          {objCopy.Subject, objCopy.Description, CStr(objCopy.UserProperties("Owner").Value), CStr(objCopy.UserProperties("ReadOnly").Value)})
             Assert.Equal({"SMITH", "JONES"}, objCopy.Attendees.Cast(Of Attendee).Select(Function(objAttendee) objAttendee.Address))
@@ -122,6 +123,18 @@ Public Class CalendarTests
             Dim objResult As IConnectorResult = Write(objConnector, objCopy)(1)
 
             Assert.Equal({"-2147219990", READ_ONLY_TEXT, "Planning"}, {CStr(objResult.ResultNumber), objResult.Description, objCopy.Subject})
+        End Using
+
+        ' Once the organiser has deleted the meeting, the participant's stale copy is still refused.
+        Using objConnector As CalCR3.Connector = LogOn(SMITH)
+            Dim objOwn As CItem = Assert.Single(Read(objConnector, #5/1/2030#, #5/31/2030#).Cast(Of CItem))
+            objOwn.SyncAction = CItem.CItemActionsStatus.Deleted
+            Assert.Equal(0, Write(objConnector, objOwn)(1).ResultNumber)
+        End Using
+        Using objConnector As CalCR3.Connector = LogOn(JONES)
+            objCopy.SyncAction = CItem.CItemActionsStatus.Modified
+            Dim objResult As IConnectorResult = Write(objConnector, objCopy)(1)
+            Assert.Equal({"-2147219990", READ_ONLY_TEXT}, {CStr(objResult.ResultNumber), objResult.Description})
         End Using
     End Sub
 
