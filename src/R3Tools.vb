@@ -451,7 +451,6 @@ ProcError:
     ''' "Client", the match at 1 plus 8 gives 9, the next ";" is at 12, so "100" is returned.
     ''' </summary>
     Private Function SetIfAvailable(ByRef ParameterName As String, ByRef Info As String, Optional ByVal Numerical As Boolean = False) As Object
-        Dim lobjValue As Object = DBNull.Value
         Dim lobjResult As Object
         Dim lstrParameter As String
         Dim lstrValue As String
@@ -481,20 +480,19 @@ ProcError:
                 End If
             Else
                 If Numerical Then
-                    lobjResult = CType(0, Integer)
+                    lobjResult = 0
                 Else
-                    lobjResult = CType(NONE, String)
+                    lobjResult = NONE
                 End If
             End If
         Else
             If Numerical Then
-                lobjResult = CType(0, Integer)
+                lobjResult = 0
             Else
-                lobjResult = CType(NONE, String)
+                lobjResult = NONE
             End If
         End If
-        lobjValue = lobjResult
-        Return lobjValue
+        Return lobjResult
     End Function
 
     ''' <summary>
@@ -1007,7 +1005,6 @@ ErrProc:
                 ldtFinalDate = CType(lobjDate, DateTime).Date.Add(CType(lobjTime, DateTime).TimeOfDay)
             Else
                 TimeResult = utils.convertDateToStr(CDate(lobjTime))
-                ldtFinalDate = #12/30/1899#
                 ldtFinalDate = utils.convertStrToDate(utils.convertDateToStr(CDate(lobjDate)) & " " & utils.convertDateToStr(CDate(lobjTime)))
             End If
 
@@ -1236,10 +1233,7 @@ ErrProc:
             End If
             ' Only LastModified is converted to UTC; Created, StartDate and EndDate stay as read.
             dtmLastModified = utils.convertStrToDate(.LastModified)
-            Dim strDateTest As String
-            strDateTest = dtmLastModified.ToString
             dtmLastModified = utils.Date2UTC(dtmLastModified)
-            strDateTest = dtmLastModified.ToString
             .LastModified = utils.convertDateToStr(dtmLastModified)
 
             ' A missing MAINT_ID counts as 2, ACCEPTED.
@@ -2066,7 +2060,7 @@ ErrProc:
         'the strings or values used during the error handling must not
         'through an error
         On Error Resume Next
-        InsertAppointment = CInt(CStr(intError))
+        InsertAppointment = intError
         utils.Log("error " & intError & ": " & strError, CLASS_NAME, "insertAppointment")
         If ErrorHandler.sapError(CLASS_NAME, "insertAppointment", strError, intError, False, Nothing, False) Then
         Else
@@ -2461,7 +2455,7 @@ ErrProc:
         'the strings or values used during the error handling must not
         'through an error
         On Error Resume Next
-        updateAppointment = CInt(CStr(intError))
+        updateAppointment = intError
         objCItemSource = Nothing
         utils.Log("error " & intError & ": " & strError, CLASS_NAME, "updateAppointment")
         If ErrorHandler.sapError(CLASS_NAME, "updateAppointment", strError, intError, False, Nothing, False) Then
@@ -2601,7 +2595,7 @@ ErrProc:
         'the strings or values used during the error handling must not
         'through an error
         On Error Resume Next
-        deleteAppointment = CInt(CStr(intError))
+        deleteAppointment = intError
         utils.Log("error " & intError & ": " & strError, CLASS_NAME, "deleteAppointment")
         If ErrorHandler.sapError(CLASS_NAME, "deleteAppointment", strError, intError, False, Nothing, False) Then
         Else
