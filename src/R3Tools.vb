@@ -53,11 +53,11 @@ Friend Class R3Tools
 
     Private Const R3_FUNCTIONS As String = "SAPFunctions.SAPFunctions"
     Private Const LOGON_PARAMETER_SYSTEM As String = "System"
-    Private Const LOGON_PARAMETER_SYSID As String = "SystemNumber"
+    Private Const LOGON_PARAMETER_SYSTEM_NUMBER As String = "SystemNumber"
     Private Const LOGON_PARAMETER_GROUP As String = "GroupName"
     Private Const LOGON_PARAMETER_ROUTER As String = "SAPRouter"
     Private Const LOGON_PARAMETER_SERVER As String = "ApplicationServer"
-    Private Const LOGON_PARAMETER_HANDLER As String = "MessageServer"
+    Private Const LOGON_PARAMETER_MESSAGE_SERVER As String = "MessageServer"
     Private Const LOGON_PARAMETER_CLIENT As String = "Client"
     Private Const LOGON_PARAMETER_USER As String = "User"
     Private Const LOGON_PARAMETER_PASS As String = "Password"
@@ -95,8 +95,8 @@ Friend Class R3Tools
     Private Const FUNCTION_READ_APPOINTMENT_TOR3_OWNER As String = "OWNER"
     Private Const FUNCTION_READ_APPOINTMENT_TOR3_ID As String = "ID"
     Private Const FUNCTION_READ_APPOINTMENT_FROMR3_DAY_COVERING As String = "DAY_COVERING"
-    Private Const FUNCTION_READ_APPOINTMENT_TOR3_BODY As String = "BODY"
-    Private Const FUNCTION_READ_APPOINTMENT_TOR3_BODY_PK As String = "BODY_PK"
+    Private Const FUNCTION_READ_APPOINTMENT_FROMR3_BODY As String = "BODY"
+    Private Const FUNCTION_READ_APPOINTMENT_FROMR3_BODY_PK As String = "BODY_PK"
 
     'names of the R/3 function APPOINTMENT_GRP_PARTICIPAN_GET (Service NIW_OCI_APPOINTMENT_GRP_PARTICIPAN_GET)
     Private Const FUNCTION_READ_PARTICIPIANS As String = "APPOINTMENT_GRP_PARTICIPAN_GET"
@@ -157,7 +157,7 @@ Friend Class R3Tools
 
     Private Const FUNCTION_GET_APPOINTMENT_TYPE As String = "APPOINTMENT_TYPE_AND_EXIT_GET"
     Private Const FUNCTION_GET_APPOINTMENT_TYPE_TOR3_LANGUAGE As String = "LANGUAGE"
-    Private Const FUNCTION_GET_ERROR_TEXT_FROMR3_APPOINTMENT_TYPES As String = "APPOINTMENT_TYPES"
+    Private Const FUNCTION_GET_APPOINTMENT_TYPE_FROMR3_APPOINTMENT_TYPES As String = "APPOINTMENT_TYPES"
 
 
     'names of the R/3 structure fields during processing
@@ -268,25 +268,25 @@ Friend Class R3Tools
     ''' </summary>
     Private ReadOnly Property Activity(ByVal Operation As String) As Object
         Get
-            Dim lobjLanguage As Object = Nothing
+            Dim lobjFunction As Object = Nothing
 
             'get Object or the exception raised if it's not instantiated
             On Error Resume Next
             ' Item raises while the function is not loaded yet; the ignored error leaves
-            ' lobjLanguage as Nothing, and the function is added below.
-            lobjLanguage = R3.Item(Operation)
+            ' lobjFunction as Nothing, and the function is added below.
+            lobjFunction = R3.Item(Operation)
             On Error GoTo 0
             'if object not instantiated, add new function
-            If lobjLanguage Is Nothing Then
-                lobjLanguage = R3.Add(Operation)
+            If lobjFunction Is Nothing Then
+                lobjFunction = R3.Add(Operation)
             Else
-                With lobjLanguage
-                    Dim lintExports As Integer = .Exports.Count
-                    For intIndex As Integer = 1 To lintExports
+                With lobjFunction
+                    Dim lintCount As Integer = .Exports.Count
+                    For intIndex As Integer = 1 To lintCount
                         .Exports.Item(intIndex).Clear()
                     Next intIndex
-                    lintExports = .Imports.Count
-                    For intIndex As Integer = 1 To lintExports
+                    lintCount = .Imports.Count
+                    For intIndex As Integer = 1 To lintCount
                         .Imports.Item(intIndex).Clear()
                     Next intIndex
                     On Error Resume Next
@@ -297,14 +297,14 @@ Friend Class R3Tools
                         lobjErrorMsg.Value(STRUCTURE_FIELD_MSG_NUMBER) = "000"
                     End If
                     'clear all tables
-                    lintExports = .Tables.Count
-                    For intIndex As Integer = 1 To lintExports
+                    lintCount = .Tables.Count
+                    For intIndex As Integer = 1 To lintCount
                         .Tables(intIndex).Rows.RemoveAll()
                     Next intIndex
 
                 End With
             End If
-            Activity = lobjLanguage
+            Activity = lobjFunction
         End Get
     End Property
 
@@ -517,7 +517,7 @@ ProcError:
         ' values actually used, without the password, and CurrentUser becomes the logon user.
         ' Returns 0; -2147219989 for a missing R/3 object, failed logon or failed connection
         ' check; or the trapped error number.
-        Dim objRFCSystemInfo As Object
+        Dim objConnection As Object
         Dim intError As Integer
         Dim strError As String
         Dim lstrLanguage As String
@@ -536,25 +536,25 @@ ProcError:
             Exit Function
         End If
         utils.Log("access dispatch item", CLASS_NAME, "initCalendar")
-        objRFCSystemInfo = R3.Connection
-        objRFCSystemInfo.User = CurrentUser
+        objConnection = R3.Connection
+        objConnection.User = CurrentUser
         'prepare logon with fixed and parameterized values
         Dim strLogon As String
         ' SetIfAvailable needs a separator before the first pair and after the last one; without
         ' the trailing one, the last value reads as empty.
         strLogon = SEPARATOR & Trim(Logon) & SEPARATOR
         utils.Log("application data", CLASS_NAME, "initCalendar")
-        objRFCSystemInfo.System = SetIfAvailable(LOGON_PARAMETER_SYSTEM, strLogon)
+        objConnection.System = SetIfAvailable(LOGON_PARAMETER_SYSTEM, strLogon)
         ' SystemNumber is read numerically; a missing entry gives 0.
-        objRFCSystemInfo.SystemNumber = SetIfAvailable(LOGON_PARAMETER_SYSID, strLogon, True)
-        objRFCSystemInfo.GroupName = SetIfAvailable(LOGON_PARAMETER_GROUP, strLogon)
-        objRFCSystemInfo.SAPRouter = SetIfAvailable(LOGON_PARAMETER_ROUTER, strLogon)
-        objRFCSystemInfo.ApplicationServer = SetIfAvailable(LOGON_PARAMETER_SERVER, strLogon)
-        objRFCSystemInfo.MessageServer = SetIfAvailable(LOGON_PARAMETER_HANDLER, strLogon)
-        objRFCSystemInfo.Client = SetIfAvailable(LOGON_PARAMETER_CLIENT, strLogon)
-        objRFCSystemInfo.User = SetIfAvailable(LOGON_PARAMETER_USER, strLogon)
-        utils.Log("client=" & objRFCSystemInfo.Client, CLASS_NAME, "initCalendar")
-        utils.Log("user=" & objRFCSystemInfo.User, CLASS_NAME, "initCalendar")
+        objConnection.SystemNumber = SetIfAvailable(LOGON_PARAMETER_SYSTEM_NUMBER, strLogon, True)
+        objConnection.GroupName = SetIfAvailable(LOGON_PARAMETER_GROUP, strLogon)
+        objConnection.SAPRouter = SetIfAvailable(LOGON_PARAMETER_ROUTER, strLogon)
+        objConnection.ApplicationServer = SetIfAvailable(LOGON_PARAMETER_SERVER, strLogon)
+        objConnection.MessageServer = SetIfAvailable(LOGON_PARAMETER_MESSAGE_SERVER, strLogon)
+        objConnection.Client = SetIfAvailable(LOGON_PARAMETER_CLIENT, strLogon)
+        objConnection.User = SetIfAvailable(LOGON_PARAMETER_USER, strLogon)
+        utils.Log("client=" & objConnection.Client, CLASS_NAME, "initCalendar")
+        utils.Log("user=" & objConnection.User, CLASS_NAME, "initCalendar")
         On Error Resume Next
         ' A failing password store is logged and ignored; lstrPassword then stays empty.
         lstrPassword = DataClient.Password
@@ -567,22 +567,22 @@ ProcError:
         On Error GoTo ProcError
         ' The stored password is used only together with a user name; otherwise the password is
         ' cleared.
-        If Len(lstrPassword) > 0 And Len(Trim(objRFCSystemInfo.User)) > 0 Then
-            objRFCSystemInfo.Password = lstrPassword
+        If Len(lstrPassword) > 0 And Len(Trim(objConnection.User)) > 0 Then
+            objConnection.Password = lstrPassword
         Else
-            objRFCSystemInfo.Password = NONE
+            objConnection.Password = NONE
         End If
-        objRFCSystemInfo.Language = SetIfAvailable(LOGON_PARAMETER_LANGUAGE, strLogon)
+        objConnection.Language = SetIfAvailable(LOGON_PARAMETER_LANGUAGE, strLogon)
 
         ' The second argument selects silent logon; only when that fails is the logon dialog
         ' shown.
-        If objRFCSystemInfo.Logon(DEFAULT_HWND, True) = False Then
+        If objConnection.Logon(DEFAULT_HWND, True) = False Then
             utils.Log("silent logon failed, try interactive logon", CLASS_NAME, "initCalendar")
-            If objRFCSystemInfo.Logon(DEFAULT_HWND, False) = False Then
+            If objConnection.Logon(DEFAULT_HWND, False) = False Then
                 utils.Log("interactive logon failed", CLASS_NAME, "initCalendar")
                 initCalendar = -2147219989
                 ' For tloRfcConnectFailed ResultText stays empty; the last error is only logged.
-                Select Case objRFCSystemInfo.IsConnected
+                Select Case objConnection.IsConnected
                     Case CRfcConnectionStatus.tloRfcConnectCancel
                         utils.Log("Connection has been cancelled.", CLASS_NAME, "initCalendar")
                         ResultText = "Connection has been cancelled."
@@ -590,8 +590,8 @@ ProcError:
                         utils.Log("Some connection parameters are missing.", CLASS_NAME, "initCalendar")
                         ResultText = "Some connection parameters are missing."
                     Case CRfcConnectionStatus.tloRfcConnectFailed
-                        utils.Log("R3 connection last error=" & objRFCSystemInfo.LastError, CLASS_NAME, "initCalendar")
-                        objRFCSystemInfo.LastError()
+                        utils.Log("R3 connection last error=" & objConnection.LastError, CLASS_NAME, "initCalendar")
+                        objConnection.LastError()
                     Case Else
                         utils.Log("Connection refused by server.", CLASS_NAME, "initCalendar")
                         ResultText = "Connection refused by server."
@@ -614,25 +614,25 @@ ProcError:
             ' Session state is taken over only after SCHEDULE_CONNECTION_CHECK succeeds; on
             ' failure owner, language, system and client keep their previous values.
             If objSecurity.Call = True Then
-                CurrentUser = objRFCSystemInfo.User
-                lstrLanguage = objRFCSystemInfo.Language
-                mstrR3System = objRFCSystemInfo.System
+                CurrentUser = objConnection.User
+                lstrLanguage = objConnection.Language
+                mstrR3System = objConnection.System
                 ' System and client form the CUType tag that marks R/3 participants on read and
                 ' selects them on write.
-                mstrR3Client = objRFCSystemInfo.Client
+                mstrR3Client = objConnection.Client
                 Logon = NONE
                 'don't take the current dialog settings, but save the initial
                 'parameters
-                GetIfAvailable(objRFCSystemInfo.System, LOGON_PARAMETER_SYSTEM, Logon)
-                GetIfAvailable(objRFCSystemInfo.SystemNumber, LOGON_PARAMETER_SYSID, Logon)
-                GetIfAvailable(objRFCSystemInfo.GroupName, LOGON_PARAMETER_GROUP, Logon)
-                GetIfAvailable(objRFCSystemInfo.SAPRouter, LOGON_PARAMETER_ROUTER, Logon)
-                GetIfAvailable(objRFCSystemInfo.ApplicationServer, LOGON_PARAMETER_SERVER, Logon)
-                GetIfAvailable(objRFCSystemInfo.MessageServer, LOGON_PARAMETER_HANDLER, Logon)
-                GetIfAvailable(objRFCSystemInfo.Client, LOGON_PARAMETER_CLIENT, Logon)
+                GetIfAvailable(objConnection.System, LOGON_PARAMETER_SYSTEM, Logon)
+                GetIfAvailable(objConnection.SystemNumber, LOGON_PARAMETER_SYSTEM_NUMBER, Logon)
+                GetIfAvailable(objConnection.GroupName, LOGON_PARAMETER_GROUP, Logon)
+                GetIfAvailable(objConnection.SAPRouter, LOGON_PARAMETER_ROUTER, Logon)
+                GetIfAvailable(objConnection.ApplicationServer, LOGON_PARAMETER_SERVER, Logon)
+                GetIfAvailable(objConnection.MessageServer, LOGON_PARAMETER_MESSAGE_SERVER, Logon)
+                GetIfAvailable(objConnection.Client, LOGON_PARAMETER_CLIENT, Logon)
                 ' CurrentUser already holds the connection's user here.
                 GetIfAvailable(CurrentUser, LOGON_PARAMETER_USER, Logon)
-                lstrPassword = objRFCSystemInfo.Password
+                lstrPassword = objConnection.Password
                 On Error Resume Next
                 If Len(lstrPassword) > 0 Then
                     ' The password is kept through DataClient rather than in Logon. An empty one
@@ -1056,7 +1056,7 @@ ErrProc:
 
         Dim strStartDateTime As String
         Dim strEndDateTime As String
-        Dim strParticipantID As String
+        Dim strGenApptID As String
         Dim bFullTimeCalculation As Boolean
         Dim blsAllDayEvent As Boolean
         Dim strStartTime As String = ""
@@ -1074,10 +1074,10 @@ ErrProc:
         With objCItem
 
             .UID = ApptValue(Appt, STRUCTURE_FIELD_APPT_ID)
-            strParticipantID = ApptValue(Appt, FUNCTION_READ_PARTICIPANT_GENAPPT_ID)
+            strGenApptID = ApptValue(Appt, STRUCTURE_FIELD_GENAPPT_ID)
 
-            If Len(Trim(strParticipantID)) > 0 Then
-                .UID = .UID & SEPARATOR & strParticipantID
+            If Len(Trim(strGenApptID)) > 0 Then
+                .UID = .UID & SEPARATOR & strGenApptID
                 blnMeetingEvent = True
 
                 ' Participants come from a separate RFC, so this Activity call leaves the function
@@ -1086,7 +1086,7 @@ ErrProc:
 
                 If Not objAddParticipants Is Nothing Then
 
-                    objAddParticipants.Exports(FUNCTION_READ_PARTICIPANT_GENAPPT_ID) = strParticipantID
+                    objAddParticipants.Exports(FUNCTION_READ_PARTICIPANT_GENAPPT_ID) = strGenApptID
 
                     If objAddParticipants.Call = True Then
                         'get participian list
@@ -1221,11 +1221,11 @@ ErrProc:
             .Created = ApptDateValue(Appt, STRUCTURE_FIELD_ENTRY_DAT, STRUCTURE_FIELD_ENTRY_TIM, strStartTime)
 
             Dim dtmLastModified As Date
-            Dim dtmChangeDAT As String
-            dtmChangeDAT = ApptDateValue(Appt, STRUCTURE_FIELD_CHANGE_DAT, STRUCTURE_FIELD_CHANGE_TIM, strEndTime)
+            Dim strChangeDAT As String
+            strChangeDAT = ApptDateValue(Appt, STRUCTURE_FIELD_CHANGE_DAT, STRUCTURE_FIELD_CHANGE_TIM, strEndTime)
 
-            If Len(dtmChangeDAT) > 0 And dtmChangeDAT <> TIMEBASE Then
-                .LastModified = dtmChangeDAT
+            If Len(strChangeDAT) > 0 And strChangeDAT <> TIMEBASE Then
+                .LastModified = strChangeDAT
             Else
                 'R/3 doesn't supply the timestamp of the last modification, so use the time of
                 'the creation
@@ -1334,13 +1334,13 @@ ErrProc:
                             Dim lintBodyPKLength As Integer
                             utils.Log("readAppointment 3a", CLASS_NAME, "readAppointment")
                             'one PK defines the lines of the CItem active right now
-                            objPK = .Imports(FUNCTION_READ_APPOINTMENT_TOR3_BODY_PK)
+                            objPK = .Imports(FUNCTION_READ_APPOINTMENT_FROMR3_BODY_PK)
                             ' PK_LENGTH is the real body length; the lines joined below can be
                             ' longer and are cut to it. Two lines give up to 510 characters, and a
                             ' length of 300 keeps the first 300.
                             lintBodyPKLength = ApptValue(objPK, STRUCTURE_FIELD_BODY_PKLIST_PK_LENGTH)
                             'open resource
-                            lobjAppointmentBody = .Tables(FUNCTION_READ_APPOINTMENT_TOR3_BODY).Rows
+                            lobjAppointmentBody = .Tables(FUNCTION_READ_APPOINTMENT_FROMR3_BODY).Rows
                             utils.Log("readAppointment 3b", CLASS_NAME, "readAppointment")
                             For Each lobjAppointmentBodyLine In lobjAppointmentBody
                                 'add next line to description
@@ -1613,7 +1613,7 @@ ProcError:
                 Dim intBodyPKStartLine As Integer
                 Dim intBodyPKEndLine As Integer
                 Dim strKey As String
-                Dim strGenAppID As String
+                Dim strTextID As String
 
                 objSelectRange = Activity(FUNCTION_READ_RANGE)
                 If Not objSelectRange Is Nothing Then
@@ -1660,10 +1660,10 @@ ProcError:
                                         ' can still find their item. Collection.Add raises on a
                                         ' duplicate key, which sends the whole read to the error
                                         ' handler.
-                                        strGenAppID = ApptValue(objSelectAppointment, STRUCTURE_FIELD_TXT_PUB_ID)
-                                        If Len(Trim(strGenAppID)) > 0 Then
+                                        strTextID = ApptValue(objSelectAppointment, STRUCTURE_FIELD_TXT_PUB_ID)
+                                        If Len(Trim(strTextID)) > 0 Then
                                             CMapAppointment.Add(objCItem, objCItem.UID, Nothing, Nothing)
-                                            objKey = objCItem.UID & "§" & strGenAppID
+                                            objKey = objCItem.UID & "§" & strTextID
                                             CMapBodyText.Add(objKey, CStr(objKey), Nothing, Nothing)
                                         End If
 
@@ -1675,10 +1675,10 @@ ProcError:
                                     For Each objSelectAppointment In objSelectAppointments
 
                                         objCItem = ConvertApptToCItem(objSelectAppointment)
-                                        strGenAppID = ApptValue(objSelectAppointment, STRUCTURE_FIELD_TXT_PUB_ID)
-                                        If Len(Trim(strGenAppID)) > 0 Then
+                                        strTextID = ApptValue(objSelectAppointment, STRUCTURE_FIELD_TXT_PUB_ID)
+                                        If Len(Trim(strTextID)) > 0 Then
                                             CMapAppointment.Add(objCItem, objCItem.UID, Nothing, Nothing)
-                                            objKey = objCItem.UID & "§" & strGenAppID
+                                            objKey = objCItem.UID & "§" & strTextID
                                             CMapBodyText.Add(objKey, CStr(objKey), Nothing, Nothing)
                                         End If
 
@@ -1689,7 +1689,7 @@ ProcError:
 
                                         Dim lstrUID As String
                                         Dim lintSeparatorPos As Integer
-                                        Dim lstrGenappt As String
+                                        Dim lstrTextID As String
 
                                         Dim lcolItemsToUpdate As Collection
                                         lcolItemsToUpdate = New Collection
@@ -1730,8 +1730,8 @@ ProcError:
                                                     ' The key splits at the first "§": "A1§T9" gives UID
                                                     ' "A1" and text ID "T9".
                                                     lstrUID = Left(CStr(objKey), lintSeparatorPos - 1)
-                                                    lstrGenappt = Right(CStr(objKey), Len(objKey) - lintSeparatorPos)
-                                                    If strKey = lstrGenappt Then
+                                                    lstrTextID = Right(CStr(objKey), Len(objKey) - lintSeparatorPos)
+                                                    If strKey = lstrTextID Then
                                                         objCItem = CMapAppointment.Item(lstrUID)
                                                         CMapBodyText.Remove(objKey)
                                                         Exit For
@@ -2090,14 +2090,14 @@ ErrProc:
         Dim strKey As String
         Dim strTail As String
         Dim strDecodedOwner As String = NONE
-        Dim strAppointmentType As String = NONE
+        Dim strValue As String = NONE
         Dim strStartTime As String
         Dim strEndTime As String
         Dim strResult As String = NONE
         Dim strStartDateTime As String
         Dim strEndDateTime As String
         Dim strBodyText As String
-        Dim blsDecoded As Boolean
+        Dim blsSourceUnread As Boolean
         Dim blsDominant As Boolean
         Dim intError As Integer
         Dim strError As String
@@ -2114,10 +2114,10 @@ ErrProc:
 
         If Not (CItem Is Nothing) Then
             objCItemSource = Nothing
-            ' blsDecoded True means the stored entry has not been read yet. Each fallback below
+            ' blsSourceUnread stays True until the stored entry is read. Each fallback below
             ' clears it before calling readAppointment, so the entry is read at most once and
             ' later fallbacks reuse objCItemSource.
-            blsDecoded = True
+            blsSourceUnread = True
             strKey = CItem.UID
             strTail = NONE
 
@@ -2142,9 +2142,9 @@ ErrProc:
                     blnNewMeeting = True
                     strTail = strKey
                 End If
-                If blsDecoded Then
-                    blsDecoded = False
-                    objCItemSource = readAppointment(strKey, strAppointmentType)
+                If blsSourceUnread Then
+                    blsSourceUnread = False
+                    objCItemSource = readAppointment(strKey, strValue)
                 End If
                 If Not (objCItemSource Is Nothing) Then
                     strDecodedOwner = CStr(UserProperty(objCItemSource, "Owner"))
@@ -2203,9 +2203,9 @@ ErrProc:
 
                 ' An empty start or end is taken from the stored entry.
                 If Len(strStartDateTime) < 1 Then
-                    If blsDecoded Then
-                        blsDecoded = False
-                        objCItemSource = readAppointment(strKey, strAppointmentType)
+                    If blsSourceUnread Then
+                        blsSourceUnread = False
+                        objCItemSource = readAppointment(strKey, strValue)
                     End If
                     If Not (objCItemSource Is Nothing) Then
                         strStartDateTime = objCItemSource.StartDate
@@ -2215,9 +2215,9 @@ ErrProc:
                 strEndDateTime = CItem.EndDate
 
                 If Len(strEndDateTime) < 1 Then
-                    If blsDecoded Then
-                        blsDecoded = False
-                        objCItemSource = readAppointment(strKey, strAppointmentType)
+                    If blsSourceUnread Then
+                        blsSourceUnread = False
+                        objCItemSource = readAppointment(strKey, strValue)
                     End If
                     If Not (objCItemSource Is Nothing) Then
                         strEndDateTime = objCItemSource.EndDate
@@ -2248,17 +2248,17 @@ ErrProc:
 
                 ' Empty optional values are not exported, so those parameters stay as Activity
                 ' cleared them.
-                strAppointmentType = R3Value(UserProperty(CItem, "AppointmentTypeKey"), LEN_R3_SHORT)
-                If Len(strAppointmentType) > 0 Then
-                    objUpdateAppointment.Exports(FUNCTION_UPDATE_APPOINTMENT_TOR3_TYPE) = strAppointmentType
+                strValue = R3Value(UserProperty(CItem, "AppointmentTypeKey"), LEN_R3_SHORT)
+                If Len(strValue) > 0 Then
+                    objUpdateAppointment.Exports(FUNCTION_UPDATE_APPOINTMENT_TOR3_TYPE) = strValue
                 End If
-                strAppointmentType = R3Value(CItem.Subject, LEN_R3_LONG)
-                If Len(strAppointmentType) > 0 Then
-                    objUpdateAppointment.Exports(FUNCTION_UPDATE_APPOINTMENT_TOR3_DESCRIPTION) = strAppointmentType
+                strValue = R3Value(CItem.Subject, LEN_R3_LONG)
+                If Len(strValue) > 0 Then
+                    objUpdateAppointment.Exports(FUNCTION_UPDATE_APPOINTMENT_TOR3_DESCRIPTION) = strValue
                 End If
-                strAppointmentType = R3Value(CItem.Location, LEN_R3_SHORT)
-                If Len(strAppointmentType) > 0 Then
-                    objUpdateAppointment.Exports(FUNCTION_UPDATE_APPOINTMENT_TOR3_ROOM) = strAppointmentType
+                strValue = R3Value(CItem.Location, LEN_R3_SHORT)
+                If Len(strValue) > 0 Then
+                    objUpdateAppointment.Exports(FUNCTION_UPDATE_APPOINTMENT_TOR3_ROOM) = strValue
                 End If
 
                 ' Without a classification the stored entry's visibility is sent; if that entry
@@ -2266,18 +2266,18 @@ ErrProc:
                 If Len(CItem.Classification) > 0 Then
                     objUpdateAppointment.Exports(FUNCTION_UPDATE_APPOINTMENT_TOR3_VISIBILITY) = R3Visibility(CItem)
                 Else
-                    If blsDecoded Then
-                        blsDecoded = False
-                        objCItemSource = readAppointment(strKey, strAppointmentType)
+                    If blsSourceUnread Then
+                        blsSourceUnread = False
+                        objCItemSource = readAppointment(strKey, strValue)
                     End If
                     If Not objCItemSource Is Nothing Then
                         objUpdateAppointment.Exports(FUNCTION_UPDATE_APPOINTMENT_TOR3_VISIBILITY) = R3Visibility(objCItemSource)
                     End If
                 End If
 
-                strAppointmentType = R3Value(UserProperty(CItem, "TypeSpecificData"), LEN_R3_MIDDLE)
-                If Len(strAppointmentType) > 0 Then
-                    objUpdateAppointment.Exports(FUNCTION_UPDATE_APPOINTMENT_TOR3_TYPE_SPECIFIC_DATA) = strAppointmentType
+                strValue = R3Value(UserProperty(CItem, "TypeSpecificData"), LEN_R3_MIDDLE)
+                If Len(strValue) > 0 Then
+                    objUpdateAppointment.Exports(FUNCTION_UPDATE_APPOINTMENT_TOR3_TYPE_SPECIFIC_DATA) = strValue
                 End If
                 objCItemSource = Nothing
                 'setup of parameters depends on owner of the item - if own one, do it, if not, leave it
@@ -2626,7 +2626,7 @@ ErrProc:
             With objApptTypes
                 .Exports(FUNCTION_GET_APPOINTMENT_TYPE_TOR3_LANGUAGE) = mstrLanguage
                 If .Call = True Then
-                    objAppts = .Tables(FUNCTION_GET_ERROR_TEXT_FROMR3_APPOINTMENT_TYPES).Rows
+                    objAppts = .Tables(FUNCTION_GET_APPOINTMENT_TYPE_FROMR3_APPOINTMENT_TYPES).Rows
                     If Not objAppts Is Nothing Then
                         For Each objAppt In objAppts
                             strCode = objAppt(STRUCTURE_FIELD_APPT_TYPE)
