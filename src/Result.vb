@@ -36,15 +36,15 @@ Imports CalBase
         Log("passed", CLASS_NAME, "SetDefaults")
     End Sub
 
-    Private Sub Class_Initialize_Renamed() 
+    Private Sub Class_Initialize() 
         Log("entering", CLASS_NAME, "Class_Initialize")
         
         Call SetDefaults()
     End Sub
     Public Sub New()
-        Call Class_Initialize_Renamed()
+        Call Class_Initialize()
     End Sub
-    Private Sub Class_Terminate_Renamed() 
+    Private Sub Class_Terminate() 
         Call SetDefaults()
         
         Log("leaving", CLASS_NAME, "Class_Terminate")
@@ -54,7 +54,7 @@ Imports CalBase
     ''' may appear long after the object was last used.
     ''' </summary>
     Protected Overrides Sub Finalize () 
-        Call Class_Terminate_Renamed() 
+        Call Class_Terminate() 
     End Sub
       
     Private ReadOnly Property IConnectorResult_ResultNumber() As Integer Implements IConnectorResult.ResultNumber
